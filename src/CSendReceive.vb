@@ -25,7 +25,7 @@ Public Class CSendReceive
     Friend Function CreateHttpRequest() As Boolean
         Dim sRequest As String
         moHttpRequest = Nothing
-        sRequest = "https://sms-gateway.example/web_service/web/index.php"
+        sRequest = My.Settings.GatewayURL
         moHttpRequest = HttpWebRequest.Create(sRequest)
 
         moHttpRequest.Method = "POST"
@@ -65,6 +65,43 @@ Public Class CSendReceive
         action = Nothing
         doc = Nothing
         Return sXml
+    End Function
+    ''' <summary>
+    ''' Checks the batch's account with the gateway, then posts the batch's request. The gateway's
+    ''' answer goes to the batch either way; False when the check's answer is not SUCCESS, and then
+    ''' nothing more is posted.
+    ''' </summary>
+    Friend Function SendRequestToSponge() As Boolean
+        Dim sResponse As String
+
+        msClienID = m_oProcessor.ClientID
+        msPwd = m_oProcessor.Password
+        sResponse = PostXml(CreateXMLCheckConnection())
+        If sResponse <> SUCCESS Then
+            m_oProcessor.ResponseXML = sResponse
+            Return False
+        End If
+        m_oProcessor.ResponseXML = PostXml(m_oProcessor.RequestXML)
+        Return True
+    End Function
+    ''' <summary>
+    ''' Posts sXml on a new request and returns the gateway's answer as text.
+    ''' </summary>
+    Private Function PostXml(ByVal sXml As String) As String
+        Dim oWriter As StreamWriter
+        Dim oReader As StreamReader
+        Dim sResponse As String
+
+        CreateHttpRequest()
+        oWriter = New StreamWriter(moHttpRequest.GetRequestStream())
+        oWriter.Write(sXml)
+        oWriter.Close()
+        moHttpResponse = moHttpRequest.GetResponse()
+        oReader = New StreamReader(moHttpResponse.GetResponseStream())
+        sResponse = oReader.ReadToEnd()
+        oReader.Close()
+        moHttpResponse.Close()
+        Return sResponse
     End Function
     ''' <summary>
     ''' The batch whose messages are processed. CService.Invoke sets it from the host's data object.

@@ -72,6 +72,7 @@ Public NotInheritable Class CService
         Dim sHeader As String
         Dim oSendSMS As CSendReceive
 
+        _hwnd = iHwnd
         If Not UKSystem(oSC) Then
             MsgBox(AppTitle & " is not compatible with the current installed country.", MsgBoxStyle.Information, AppTitle)
             Return False
@@ -82,12 +83,14 @@ Public NotInheritable Class CService
         oSendSMS.Processor = oDataObject    'set the reference to the batch object
         bReturn = oSendSMS.SendRequestToSponge 'process the messages
         oSendSMS = Nothing
+        Return bReturn
     End Function
 
     ''' <summary>
     ''' Only the country check is done here; no settings are read or stored.
     ''' </summary>
     Public Function InvokeConfiguration(ByVal iHwnd As Integer, ByVal oSC As Object) As Boolean Implements WSECore.IBBWebServiceExtension.InvokeConfiguration
+        _hwnd = iHwnd
         If Not UKSystem(oSC) Then
             MsgBox(AppTitle & " is not compatible with the current installed country.", MsgBoxStyle.Information, AppTitle)
             Return False
@@ -174,8 +177,8 @@ Public NotInheritable Class CService
         oCommon.Init(oSC)
         bUKSystem = oCommon.ProductIs(EBBProductTypes.BBProduct_Income_Management)
         oCommon.CloseDown()
-        ' Releasing here frees the COM object at once instead of waiting for garbage collection.
-        Marshal.ReleaseComObject(oCommon)
+        ' Releasing here frees a COM object at once instead of waiting for garbage collection.
+        If Marshal.IsComObject(oCommon) Then Marshal.ReleaseComObject(oCommon)
         oCommon = Nothing
         Return bUKSystem
     End Function

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://sms-gateway.example/web_service/web/index.php")> _
+        Public ReadOnly Property GatewayURL() As String
+            Get
+                Return CType(Me("GatewayURL"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
