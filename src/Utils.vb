@@ -87,6 +87,7 @@ Module Utils
         Catch ex As Exception
             ErrInfo = ex.Message
         Finally
+            If Not oSubKey Is Nothing Then oSubKey.Close()
             ' Finally also runs after an exception, but the exception message is kept then. A
             ' value that exists but is empty is reported the same as a missing one.
             If ErrInfo = "" AndAlso sValue = "" Then
