@@ -33,8 +33,7 @@ Public NotInheritable Class CService
     End Function
     Public ReadOnly Property Handle() As IntPtr Implements System.Windows.Forms.IWin32Window.Handle
         Get
-            Dim iPtr As IntPtr = New IntPtr(_hwnd)
-            Return iPtr
+            Return New IntPtr(_hwnd)
         End Get
     End Property
 
