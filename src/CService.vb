@@ -68,7 +68,6 @@ Public NotInheritable Class CService
     ''' </summary>
     Public Function Invoke(ByVal iHwnd As Integer, ByVal oSC As Object, Optional ByVal oDataObject As Object = Nothing, Optional ByVal sMenuTag As String = "", Optional ByVal oDoc As Object = Nothing) As Boolean Implements WSECore.IBBWebServiceExtension.Invoke
         Dim bReturn As Boolean = False
-        Dim sHeader As String
         Dim oSendSMS As CSendReceive
 
         _hwnd = iHwnd
@@ -78,7 +77,6 @@ Public NotInheritable Class CService
         End If
 
         oSendSMS = New CSendReceive
-        sHeader = ""
         oSendSMS.Processor = oDataObject    'set the reference to the batch object
         bReturn = oSendSMS.SendRequestToSponge 'process the messages
         oSendSMS = Nothing
